@@ -229,11 +229,11 @@ Namespace BELDALIN
             Else
                 Dim SP As New System.Diagnostics.Process
                 SP.StartInfo.CreateNoWindow = True
-                ' With shell execute, WorkingDirectory is where the executable named below is
-                ' looked for.
+                ' FileName names the folder too: shell execute need not look for the executable
+                ' in WorkingDirectory, which is only where it runs.
                 SP.StartInfo.UseShellExecute = True
                 SP.StartInfo.WorkingDirectory = PathTrain
-                SP.StartInfo.FileName = ApplicationName
+                SP.StartInfo.FileName = System.IO.Path.Combine(PathTrain, ApplicationName)
                 SP.Start()
             End If
 
