@@ -227,14 +227,15 @@ Namespace BELDALIN
             If PathTrain = "" Then
                 MsgBox("BRASARO Publishing Training is not installed.")
             Else
-                Dim SP As New System.Diagnostics.Process
-                SP.StartInfo.CreateNoWindow = True
-                ' FileName names the folder too: shell execute need not look for the executable
-                ' in WorkingDirectory, which is only where it runs.
-                SP.StartInfo.UseShellExecute = True
-                SP.StartInfo.WorkingDirectory = PathTrain
-                SP.StartInfo.FileName = System.IO.Path.Combine(PathTrain, ApplicationName)
-                SP.Start()
+                Using SP As New System.Diagnostics.Process
+                    SP.StartInfo.CreateNoWindow = True
+                    ' FileName names the folder too: shell execute need not look for the executable
+                    ' in WorkingDirectory, which is only where it runs.
+                    SP.StartInfo.UseShellExecute = True
+                    SP.StartInfo.WorkingDirectory = PathTrain
+                    SP.StartInfo.FileName = System.IO.Path.Combine(PathTrain, ApplicationName)
+                    SP.Start()
+                End Using
             End If
 
         End Sub
