@@ -42,12 +42,12 @@ Namespace BELDALIN
             Dim ClientID = "{63D94880-0975-4FC8-BE9D-405B06E996BC}"
             Dim ToolTip1 As String = ""
             Dim Description1 As String = ""
-            Dim oPartRibbons As Inventor.Ribbon = m_inventorApplication.UserInterfaceManager.Ribbons.Item("ZeroDoc")
+            Dim oZeroDocRibbon As Inventor.Ribbon = m_inventorApplication.UserInterfaceManager.Ribbons.Item("ZeroDoc")
             Dim stabname As String = ""
 
             ' When no tab matches, stabname ends up holding the last tab's name, so the test
             ' below passes only on a match. An existing tab is assumed to hold BRASAROPanel.
-            For Each loTab As Inventor.RibbonTab In oPartRibbons.RibbonTabs
+            For Each loTab As Inventor.RibbonTab In oZeroDocRibbon.RibbonTabs
                 stabname = loTab.InternalName
                 If stabname = "BRASAROTab" Then
                     Exit For
@@ -55,10 +55,10 @@ Namespace BELDALIN
             Next
 
             If stabname = "BRASAROTab" Then
-                oTab = oPartRibbons.RibbonTabs.Item("BRASAROTab")
+                oTab = oZeroDocRibbon.RibbonTabs.Item("BRASAROTab")
                 oPanel = oTab.RibbonPanels.Item("BRASAROPanel")
             Else
-                oTab = oPartRibbons.RibbonTabs.Add("BRASARO", "BRASAROTab", ClientID)
+                oTab = oZeroDocRibbon.RibbonTabs.Add("BRASARO", "BRASAROTab", ClientID)
                 oPanel = oTab.RibbonPanels.Add("BRASARO Publishing", "BRASAROPanel", ClientID)
             End If
 
