@@ -11,8 +11,6 @@ Public Class ConvertImage
     End Sub
 
     Public Shared Function Convert(ByVal Image As Image) As stdole.IPictureDisp
-        Dim pictDisp As stdole.IPictureDisp = _
-            CType(GetIPictureFromPicture(Image), stdole.IPictureDisp)
-        Return pictDisp
+        Return CType(GetIPictureFromPicture(Image), stdole.IPictureDisp)
     End Function
 End Class

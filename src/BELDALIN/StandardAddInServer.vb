@@ -83,7 +83,7 @@ Namespace BELDALIN
         Public Sub Deactivate() Implements Inventor.ApplicationAddInServer.Deactivate
 
             Dim strVers As String = "2018"
-            Dim addinLen As Integer = 7 + 13
+            Dim addinLen As Integer = 20
             ' Entries go in at index 1 upward and index 0 stays empty, so at most 20 add-ins
             ' can be recorded.
             Dim AddInArray(addinLen) As ApplicationAddIn
@@ -128,10 +128,9 @@ Namespace BELDALIN
 
                 For ai = 1 To AddInCount
                     AddInName = AddInArray(ai).DisplayName
-                    Dim AddInItem As ApplicationAddIn = AddInArray(ai)
                     If Not AddInName = tBRASAROName Then
                         Try
-                            AddInItem.Deactivate()
+                            AddInArray(ai).Deactivate()
                         Catch ex As Exception
                         End Try
                     End If
@@ -168,10 +167,9 @@ Namespace BELDALIN
             ' that case.
             For ai = 1 To AddInCount
                 AddInName = AddInArray(ai).DisplayName
-                Dim AddInItem As ApplicationAddIn = AddInArray(ai)
                 If Not AddInName = tBRASAROName Then
                     Try
-                        AddInItem.Activate()
+                        AddInArray(ai).Activate()
                     Catch ex As Exception
                     End Try
                 End If
@@ -207,12 +205,10 @@ Namespace BELDALIN
         Private Sub oButtonDefinition_OnExecute(ByVal Context As Inventor.NameValueMap) Handles oButtonDefinition.OnExecute
             Dim ApplicationName As String
             Dim strVers As String = "2018"
-            Dim intTrain As Integer = 0
             ' The process name has no .exe. Any running player makes the click do nothing.
             Dim trainp() As Process = System.Diagnostics.Process.GetProcessesByName("TrainingInv" & strVers)
-            intTrain = trainp.Length
 
-            If intTrain > 0 Then
+            If trainp.Length > 0 Then
                 Exit Sub
             End If
             Dim PathTrain As String
